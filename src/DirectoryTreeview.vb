@@ -60,15 +60,21 @@ Public Class DirectoryTreeview
     Private Root As TreeNode
     Public Event InitialDirectoryChanged(ByVal newDirectory As InitialDir)
     Public Event ExpTreeNodeSelected(ByVal SelPath As String, ByVal Item As CShItem)
-    Private EnableEventPost As Boolean
+    Private EnableEventPost As Boolean = True
     Private chk As Boolean
     Private BackList As ArrayList
     Private Shared Event1 As New ManualResetEvent(True)
+
+    Public Sub New()
+        InitializeComponent()
+        ' The designer never writes InitialDirectory's default, so its tree is built here.
+        OnInitialDirectoryChanged(m_StartUpDirectory)
+    End Sub
 #End Region
 
 #Region " Properties "
 
-    Private Sub DirectoryTreeview_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub DirectoryTreeview_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Call openProcess()
         Try
             Select Case m_startView
@@ -174,7 +180,7 @@ Public Class DirectoryTreeview
 
     End Property
 
-    Public m_ChildListView As ListView
+    Public WithEvents m_ChildListView As ListView
     <Description("Sets the Initial Listview to use for displaying the files and folders"), Category("Settings")> _
     Public Property ChildListView() As ListView
         Get
@@ -236,9 +242,8 @@ Public Class DirectoryTreeview
         Try
             Dim theNode As TreeNode
             Call openProcess()
-            ' Suppresses ExpTreeNodeSelected while the tree is rebuilt. This is the only place
-            ' that sets the flag back to True, so the event is not raised at all until RefreshTree
-            ' has run once.
+            ' Suppresses ExpTreeNodeSelected while the tree is rebuilt; it is set back to True
+            ' below.
             EnableEventPost = False
 
             If IsNothing(tv1.SelectedNode) Then
@@ -373,7 +378,7 @@ finishUpdate:
         Return success
     End Function
 
-    Private Sub OnInitialDirectoryChanged(ByVal newDirectory As InitialDir)
+    Private Sub OnInitialDirectoryChanged(ByVal newDirectory As InitialDir) Handles Me.InitialDirectoryChanged
         Dim CSI As CShItem
 
         Try
@@ -502,9 +507,9 @@ finishUpdate:
     End Sub
 
     Private Sub AfterSelect2()
-        ' Invoke runs bg_worker on the thread that owns Label1 and blocks this thread until it
-        ' returns, so every tree and list change stays on the UI thread.
-        Label1.Invoke(New MethodInvoker(AddressOf bg_worker))
+        ' Invoke runs bg_worker on the thread that owns this control and blocks this thread until
+        ' it returns, so every tree and list change stays on the UI thread.
+        Me.Invoke(New MethodInvoker(AddressOf bg_worker))
     End Sub
 
     Private Sub RefreshNode(ByVal thisRoot As TreeNode)
@@ -593,7 +598,7 @@ nextNode:
     End Sub
 
     Public Sub VisibleChanged1()
-        Label1.Invoke(New MethodInvoker(AddressOf VisibleChanged2))
+        Me.Invoke(New MethodInvoker(AddressOf VisibleChanged2))
     End Sub
 
     Private Sub tv1_BeforeCollapse(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tv1.BeforeCollapse
@@ -608,6 +613,13 @@ nextNode:
             lblloading.Visible = False
             lblloading.SendToBack()
         End Try
+    End Sub
+
+    Private Sub tv1_HandleCreated(ByVal sender As Object, ByVal e As System.EventArgs) Handles tv1.HandleCreated, Me.Load
+        If AllowDrop AndAlso tv1.IsHandleCreated Then
+            DragDropHandler = New TVDragWrapper(tv1)
+            ShellDll.RegisterDragDrop(tv1.Handle, DragDropHandler)
+        End If
     End Sub
 
     Private Sub tv1_HandleDestroyed(ByVal sender As Object, ByVal e As System.EventArgs) Handles tv1.HandleDestroyed
@@ -702,7 +714,7 @@ nextLevel:
 
     End Sub
 
-    Private WithEvents expandNodeTimer As System.Windows.Forms.Timer
+    Private WithEvents expandNodeTimer As New System.Windows.Forms.Timer
 
     Private Sub expandNodeTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) _
      Handles expandNodeTimer.Tick
@@ -910,7 +922,7 @@ nextLevel:
     ''' no thread yet, and the resulting exception is absorbed by the empty Catch. AfterSelect3
     ''' keeps adding rows only while the thread referenced here is alive.
     ''' </summary>
-    Public Sub AfterNodeSelect(ByVal pathName As String, ByVal CSI As CShItem)
+    Public Sub AfterNodeSelect(ByVal pathName As String, ByVal CSI As CShItem) Handles Me.ExpTreeNodeSelected
 
         getpathname = pathName
         AnotherCSI = CSI
@@ -942,12 +954,12 @@ nextLevel:
     End Sub
 
     Public Sub AfterSelect1()
-        Label1.Invoke(New MethodInvoker(AddressOf AfterSelect3))
+        Me.Invoke(New MethodInvoker(AddressOf AfterSelect3))
     End Sub
 
 
 
-    Private Sub m_ChildListView_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub m_ChildListView_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles m_ChildListView.MouseUp
         Try
             Call openProcess()
             Dim SelectedItem As ListViewItem = m_ChildListView.GetItemAt(e.X, e.Y)
@@ -988,8 +1000,6 @@ nextLevel:
 #Region " ListView "
 
     Public Sub setView(ByVal ListViewType As ViewType)
-        Dim li As ListViewItem
-
         Try
             Call openProcess()
             If IsNothing(m_ChildListView) Then
@@ -999,19 +1009,16 @@ nextLevel:
             Select Case ListViewType
                 Case ViewType.Details
                     m_ChildListView.View = View.Details
-                    ' Columns are appended on each call, in the order Name, Size, Type, Modified,
+                    ' Columns are set anew on each call, in the order Name, Size, Type, Modified,
                     ' to match the subitems filled in AfterSelect. A width of -2 sizes each column
                     ' to its header.
+                    m_ChildListView.Columns.Clear()
                     m_ChildListView.Columns.Add("Name", -2, HorizontalAlignment.Left)
                     m_ChildListView.Columns.Add("Size", -2, HorizontalAlignment.Right)
                     m_ChildListView.Columns.Add("Type", -2, HorizontalAlignment.Left)
                     m_ChildListView.Columns.Add("Modified", -2, HorizontalAlignment.Right)
                     'creates the listbox icons in memory
-                    For Each li In m_ChildListView.Items
-                        ' The image list is assigned inside the item loop, so it is set only when
-                        ' the list already holds items.
-                        SystemImageListManager.SetListViewImageList(m_ChildListView, False, False)
-                    Next
+                    SystemImageListManager.SetListViewImageList(m_ChildListView, False, False)
                     Exit Sub
                     ' The list view control aligns list view items to the left. no details, icons small.        
                 Case ViewType.List
@@ -1056,7 +1063,7 @@ nextLevel:
     End Sub
 
     Private Sub bg_worker_addinlistview_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bg_worker_addinlistview.DoWork
-        Label1.Invoke(New MethodInvoker(AddressOf AfterSelect))
+        Me.Invoke(New MethodInvoker(AddressOf AfterSelect))
     End Sub
 
     Private Sub bg_worker()
@@ -1083,7 +1090,7 @@ nextLevel:
                 RefreshNode(anotherNode)
             End If
 
-            ' ExpTreeNodeSelected is raised only after RefreshTree has enabled EnableEventPost.
+            ' ExpTreeNodeSelected is not raised while RefreshTree rebuilds the tree.
             If EnableEventPost Then
                 ' Items whose path starts with ":" are reported by display name instead of path.
                 If AnotherCSI.Path.StartsWith(":") Then
