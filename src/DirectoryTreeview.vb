@@ -616,6 +616,7 @@ nextNode:
     End Sub
 
     Private Sub tv1_HandleCreated(ByVal sender As Object, ByVal e As System.EventArgs) Handles tv1.HandleCreated, Me.Load
+        ' Also at Load: the tree's handle can exist before the host has set AllowDrop.
         If AllowDrop AndAlso tv1.IsHandleCreated Then
             DragDropHandler = New TVDragWrapper(tv1)
             ShellDll.RegisterDragDrop(tv1.Handle, DragDropHandler)

@@ -16,14 +16,16 @@ Public Class DirectoryTreeviewTests
 
     <Fact>
     Public Sub ExpandingAFolderListsItsSubfoldersSortedAndHiddenOnesOnlyWhenAsked()
-        Using host As New Host(Nothing, "top/b/", "top/A/", "top/.h/")
+        Using host As New Host(Nothing, "top/b/", "top/A/", "top/.h/", ".x/")
             host.Root()
+            Assert.Equal(New String() {"top"}, host.Texts(host.Tree.Nodes(0).Nodes))
             Assert.Equal(New String() {" : "}, host.Texts(host.Node("top/").Nodes))
             host.Node("top/").Expand()
             Assert.Equal(New String() {"A", "b"}, host.Texts(host.Node("top/").Nodes))
             host.Control.ShowHiddenFolders = True
             host.Root()
             host.Node("top/").Expand()
+            Assert.Equal(New String() {".x", "top"}, host.Texts(host.Tree.Nodes(0).Nodes))
             Assert.Equal(New String() {".h", "A", "b"}, host.Texts(host.Node("top/").Nodes))
         End Using
     End Sub
@@ -66,10 +68,11 @@ Public Class DirectoryTreeviewTests
 
     <Fact>
     Public Sub ExpandANodeSelectsAnExistingFolderOnly()
-        Using host As New Host(Nothing, "a/b/c/")
+        Using host As New Host(Nothing, "a/b/c/", "f.txt")
             Assert.True(host.Control.ExpandANode(host.Item("a/b/c/")))
             Assert.Same(host.Node("a/b/c/"), host.Tree.SelectedNode)
             Assert.False(host.Control.ExpandANode(host.Item("missing/")))
+            Assert.False(host.Control.ExpandANode(host.Item("f.txt")))
             Assert.Same(host.Node("a/b/c/"), host.Tree.SelectedNode)
         End Using
     End Sub
