@@ -264,9 +264,8 @@ Public Class CShItem
         If m_IDs.Length = 0 Then
             list.Add(GetCShItem(ShellDll.CSIDL.DRIVES))
         ElseIf m_IDs.Length = 1 AndAlso m_DisplayName = strMyComputer Then
-            For Each drive As DriveInfo In DriveInfo.GetDrives()
-                Dim root As String = IO.Path.GetPathRoot(drive.Name)
-                If Not list.Contains(GetCShItem(root)) Then list.Add(GetCShItem(root))
+            For Each root As String In DriveInfo.GetDrives().Select(Function(drive) IO.Path.GetPathRoot(drive.Name)).Distinct()
+                list.Add(GetCShItem(root))
             Next
         End If
         Return list

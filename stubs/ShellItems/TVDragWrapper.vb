@@ -52,8 +52,8 @@ Public Class TVDragWrapper
             m_Items = New ArrayList
             Dim paths As String() = TryCast(e.Data.GetData(DataFormats.FileDrop), String())
             If paths IsNot Nothing Then
-                For Each path As String In paths
-                    If CShItem.GetCShItem(path) IsNot Nothing Then m_Items.Add(CShItem.GetCShItem(path))
+                For Each item As CShItem In paths.Select(Function(path) CShItem.GetCShItem(path))
+                    If item IsNot Nothing Then m_Items.Add(item)
                 Next
             End If
         End If
