@@ -134,7 +134,7 @@ Public Class DirectoryTreeview
         End Get
     End Property
     Private m_showHiddenFolders As Boolean
-    <Browsable(True), Category("Settings"), DefaultValue(True), Description("Show Hidden Directories.")> _
+    <Browsable(True), Category("Settings"), DefaultValue(False), Description("Show Hidden Directories.")> _
     Public Property ShowHiddenFolders() As Boolean
         Get
             Return m_showHiddenFolders
@@ -144,7 +144,7 @@ Public Class DirectoryTreeview
         End Set
     End Property
 
-    <Browsable(True), Category("Settings"), DefaultValue(True), Description("Can Root Directory Collapse.")> _
+    <Browsable(True), Category("Settings"), DefaultValue(False), Description("Can Root Directory Collapse.")> _
     Public Property CollapseRoot() As Boolean
         Get
             Return tv1.ShowRootLines
@@ -224,9 +224,9 @@ Public Class DirectoryTreeview
 
     Private m_startView As ViewType
     ''' <summary>
-    ''' DefaultValue(48) matches ViewType.LargeIcons.
+    ''' DefaultValue(0) matches ViewType.Details, the view the list starts in.
     ''' </summary>
-    <Category("Settings"), Description("Sets the initial view for the selected childlistview."), DefaultValue(48)> _
+    <Category("Settings"), Description("Sets the initial view for the selected childlistview."), DefaultValue(0)> _
     Public Property InitialView() As ViewType
         Get
             Return m_startView
@@ -289,6 +289,7 @@ Public Class DirectoryTreeview
             ' the final selection.
             Call tv1_AfterSelect(Me, New TreeViewEventArgs(tv1.SelectedNode))
         Catch ex As Exception
+            EnableEventPost = True
         Finally
             lblloading.Visible = False
             lblloading.SendToBack()
@@ -370,6 +371,7 @@ finishUpdate:
             tv1.EndUpdate()
 
         Catch ex As Exception
+            tv1.EndUpdate()
         Finally
             lblloading.Visible = False
             lblloading.SendToBack()
@@ -508,8 +510,12 @@ finishUpdate:
 
     Private Sub AfterSelect2()
         ' Invoke runs bg_worker on the thread that owns this control and blocks this thread until
-        ' it returns, so every tree and list change stays on the UI thread.
-        Me.Invoke(New MethodInvoker(AddressOf bg_worker))
+        ' it returns, so every tree and list change stays on the UI thread. It throws once the
+        ' form has closed and disposed this control, and then nothing is left to update.
+        Try
+            Me.Invoke(New MethodInvoker(AddressOf bg_worker))
+        Catch ex As InvalidOperationException
+        End Try
     End Sub
 
     Private Sub RefreshNode(ByVal thisRoot As TreeNode)
@@ -598,7 +604,11 @@ nextNode:
     End Sub
 
     Public Sub VisibleChanged1()
-        Me.Invoke(New MethodInvoker(AddressOf VisibleChanged2))
+        Try
+            Me.Invoke(New MethodInvoker(AddressOf VisibleChanged2))
+        Catch ex As InvalidOperationException
+            ' The form closed, disposing this control, before this thread ran.
+        End Try
     End Sub
 
     Private Sub tv1_BeforeCollapse(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tv1.BeforeCollapse
@@ -955,7 +965,11 @@ nextLevel:
     End Sub
 
     Public Sub AfterSelect1()
-        Me.Invoke(New MethodInvoker(AddressOf AfterSelect3))
+        Try
+            Me.Invoke(New MethodInvoker(AddressOf AfterSelect3))
+        Catch ex As InvalidOperationException
+            ' The form closed, disposing this control, before this thread ran.
+        End Try
     End Sub
 
 

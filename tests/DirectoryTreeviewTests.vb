@@ -11,6 +11,10 @@ Public Class DirectoryTreeviewTests
             Assert.Equal(CShItem.strMyComputer, host.Tree.Nodes(0).Text)
             Assert.Equal(New String() {"/"}, host.Texts(host.Tree.Nodes(0).Nodes))
             Assert.Throws(Of ApplicationException)(Sub() host.Control.InitialDirectory = CType(1, InitialDir))
+            ' The control's threads may run only after its form has closed.
+            host.Form.Dispose()
+            host.Control.VisibleChanged1()
+            host.Control.AfterSelect1()
         End Using
     End Sub
 
@@ -69,8 +73,12 @@ Public Class DirectoryTreeviewTests
     <Fact>
     Public Sub ExpandANodeSelectsAnExistingFolderOnly()
         Using host As New Host(Nothing, "a/b/c/", "f.txt")
+            ' A failed expand must not leave the tree frozen, with new nodes out of view.
+            host.Root()
+            Assert.False(host.Control.ExpandANode(CShItem.GetCShItem(host.Item("missing/"))))
             Assert.True(host.Control.ExpandANode(host.Item("a/b/c/")))
             Assert.Same(host.Node("a/b/c/"), host.Tree.SelectedNode)
+            Assert.True(host.Node("a/b/c/").IsVisible)
             Assert.False(host.Control.ExpandANode(host.Item("missing/")))
             Assert.False(host.Control.ExpandANode(host.Item("f.txt")))
             Assert.Same(host.Node("a/b/c/"), host.Tree.SelectedNode)
