@@ -510,10 +510,17 @@ finishUpdate:
 
     Private Sub AfterSelect2()
         ' Invoke runs bg_worker on the thread that owns this control and blocks this thread until
-        ' it returns, so every tree and list change stays on the UI thread. It throws once the
-        ' form has closed and disposed this control, and then nothing is left to update.
+        ' it returns, so every tree and list change stays on the UI thread.
+        InvokeUnlessClosed(AddressOf bg_worker)
+    End Sub
+
+    ''' <summary>
+    ''' Runs work on the UI thread for the worker threads. Invoke throws once the form has closed
+    ''' and disposed this control, and then nothing is left to update.
+    ''' </summary>
+    Private Sub InvokeUnlessClosed(ByVal work As MethodInvoker)
         Try
-            Me.Invoke(New MethodInvoker(AddressOf bg_worker))
+            Me.Invoke(work)
         Catch ex As InvalidOperationException
         End Try
     End Sub
@@ -604,11 +611,7 @@ nextNode:
     End Sub
 
     Public Sub VisibleChanged1()
-        Try
-            Me.Invoke(New MethodInvoker(AddressOf VisibleChanged2))
-        Catch ex As InvalidOperationException
-            ' The form closed, disposing this control, before this thread ran.
-        End Try
+        InvokeUnlessClosed(AddressOf VisibleChanged2)
     End Sub
 
     Private Sub tv1_BeforeCollapse(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tv1.BeforeCollapse
@@ -626,8 +629,10 @@ nextNode:
     End Sub
 
     Private Sub tv1_HandleCreated(ByVal sender As Object, ByVal e As System.EventArgs) Handles tv1.HandleCreated, Me.Load
-        ' Also at Load: the tree's handle can exist before the host has set AllowDrop.
+        ' Also at Load: the tree's handle can exist before the host has set AllowDrop. A handle
+        ' registered at both is revoked first, so the newest handler is the registered one.
         If AllowDrop AndAlso tv1.IsHandleCreated Then
+            ShellDll.RevokeDragDrop(tv1.Handle)
             DragDropHandler = New TVDragWrapper(tv1)
             ShellDll.RegisterDragDrop(tv1.Handle, DragDropHandler)
         End If
@@ -965,11 +970,7 @@ nextLevel:
     End Sub
 
     Public Sub AfterSelect1()
-        Try
-            Me.Invoke(New MethodInvoker(AddressOf AfterSelect3))
-        Catch ex As InvalidOperationException
-            ' The form closed, disposing this control, before this thread ran.
-        End Try
+        InvokeUnlessClosed(AddressOf AfterSelect3)
     End Sub
 
 

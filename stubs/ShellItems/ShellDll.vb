@@ -33,10 +33,11 @@ Public Class ShellDll
     End Enum
 
     Private Const DRAGDROP_E_NOTREGISTERED As Integer = &H80040100
+    Private Const DRAGDROP_E_ALREADYREGISTERED As Integer = &H80040101
     Private Shared Targets As New Dictionary(Of IntPtr, TVDragWrapper)
 
     Public Shared Function RegisterDragDrop(ByVal hwnd As IntPtr, ByVal target As TVDragWrapper) As Integer
-        RevokeDragDrop(hwnd)
+        If Targets.ContainsKey(hwnd) Then Return DRAGDROP_E_ALREADYREGISTERED
         Targets(hwnd) = target
         target.Hook(Control.FromHandle(hwnd))
         Return 0
