@@ -301,7 +301,6 @@ Public Class DirectoryTreeview
 
 #Region " PublicSub "
     Public Overloads Function ExpandANode(ByVal newPath As String) As Boolean
-        Dim success As Boolean = False
         Dim NodeCSI As CShItem
         Call openProcess()
 
@@ -320,9 +319,7 @@ Public Class DirectoryTreeview
             lblloading.SendToBack()
         End Try
 
-        success = ExpandANode(NodeCSI)
-
-        Return success
+        Return ExpandANode(NodeCSI)
     End Function
 
     Public Overloads Function ExpandANode(ByVal newItem As CShItem) As Boolean
@@ -388,7 +385,7 @@ finishUpdate:
             If Not IsNothing(Root) Then ClearTree()
 
             ' The enum value is passed through unchanged as a CSIDL.
-            CSI = CShItem.GetCShItem(CType(Val(m_StartUpDirectory), ShellDll.CSIDL))
+            CSI = CShItem.GetCShItem(CType(m_StartUpDirectory, ShellDll.CSIDL))
 
             Root = New TreeNode(CSI.DisplayName)
             Root.ImageIndex = SystemImageListManager.GetIconIndex(CSI, False, False)
@@ -498,10 +495,8 @@ finishUpdate:
     ''' </summary>
     Private Sub tv1_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tv1.AfterSelect
 
-        Dim newnode As TreeNode = e.Node
-        Dim treeitem As CShItem = CType(e.Node.Tag, CShItem)
-        AnotherCSI = treeitem
-        anotherNode = newnode
+        AnotherCSI = CType(e.Node.Tag, CShItem)
+        anotherNode = e.Node
         Dim newT As System.Threading.Thread
         newT = New Thread(AddressOf AfterSelect2)
         newT.SetApartmentState(System.Threading.ApartmentState.STA)
@@ -650,15 +645,13 @@ nextNode:
 
     Private Function FindAncestorNode(ByVal CSI As CShItem) As TreeNode
         Dim theNode As TreeNode
-        Dim leafNode As TreeNode
 
         theNode = Root
 
         Try
             Call openProcess()
-            leafNode = Nothing
             ' A non-folder gets Nothing rather than a node.
-            If Not CSI.IsFolder Then Return leafNode
+            If Not CSI.IsFolder Then Return Nothing
 
             Dim i As Integer
             Dim tempNode As TreeNode
@@ -683,8 +676,7 @@ nextNode:
                 Next
 
                 'no deeper ancestor found: theNode is the closest one
-                leafNode = theNode
-                Return leafNode
+                Return theNode
 nextLevel:
             Loop
         Catch s As System.Exception
@@ -875,8 +867,7 @@ nextLevel:
         ' Dropping on the selected folder reloads the list view. Any other target only has its
         ' node re-synced.
         If tv1.SelectedNode Is dropNode Then
-            Dim newtree As New TreeViewEventArgs(tv1.SelectedNode, TreeViewAction.Unknown)
-            tv1_AfterSelect(tv1, newtree)
+            tv1_AfterSelect(tv1, New TreeViewEventArgs(tv1.SelectedNode, TreeViewAction.Unknown))
         Else
 
             RefreshNode(dropNode)
@@ -891,8 +882,7 @@ nextLevel:
                         selection = CType(tv1.SelectedNode.Tag(), CShItem)
                         dragitem = CType(DragList(0), CShItem)
                         If CShItem.IsAncestorOf(selection, dragitem, False) Then
-                            Dim newtree As New TreeViewEventArgs(tv1.SelectedNode, TreeViewAction.Unknown)
-                            tv1_AfterSelect(tv1, newtree)
+                            tv1_AfterSelect(tv1, New TreeViewEventArgs(tv1.SelectedNode, TreeViewAction.Unknown))
 
                         End If
                     End If
@@ -946,11 +936,6 @@ nextLevel:
             If processQueueThreadtst.IsAlive = True Then
                 processQueueThreadtst.Abort()
             End If
-        Catch ex As Exception
-
-        End Try
-        Try
-            processQueueThreadtst = Nothing
         Catch ex As Exception
 
         End Try
@@ -1220,7 +1205,7 @@ nextLevel:
                         End With
 
                         'set the listviewitem image index
-                        newItem.ImageIndex = SystemImageListManager.GetIconIndex(CType(newItem.Tag, CShItem), False, False)
+                        newItem.ImageIndex = SystemImageListManager.GetIconIndex(item, False, False)
 
                         ' Re-checked for every row because Application.DoEvents below lets other
                         ' code run between rows. When the thread is gone, the loop stops and keeps
@@ -1325,7 +1310,7 @@ nextLevel:
                     End With
 
                     'set the listviewitem image index
-                    newItem.ImageIndex = SystemImageListManager.GetIconIndex(CType(newItem.Tag, CShItem), False, False)
+                    newItem.ImageIndex = SystemImageListManager.GetIconIndex(item, False, False)
 
                     m_ChildListView.Items.Add(newItem)
                     If lblloading.Visible = False Then openProcess()
