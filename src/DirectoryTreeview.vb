@@ -55,7 +55,7 @@ Public Class DirectoryTreeview
 #End Region
 
 #Region " Def "
-    Private testTime As DateTime
+    Private noWriteTime As DateTime
     Private LastSelectedCSI As CShItem
     Private Root As TreeNode
     Public Event InitialDirectoryChanged(ByVal newDirectory As InitialDir)
@@ -75,7 +75,7 @@ Public Class DirectoryTreeview
 #Region " Properties "
 
     Private Sub DirectoryTreeview_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Call openProcess()
+        Call ShowLoadingLabel()
         Try
             Select Case m_startView
                 Case ViewType.Details
@@ -241,7 +241,7 @@ Public Class DirectoryTreeview
     Public Sub RefreshTree(Optional ByVal rootCSI As CShItem = Nothing)
         Try
             Dim theNode As TreeNode
-            Call openProcess()
+            Call ShowLoadingLabel()
             ' Suppresses ExpTreeNodeSelected while the tree is rebuilt; it is set back to True
             ' below.
             EnableEventPost = False
@@ -302,7 +302,7 @@ Public Class DirectoryTreeview
 #Region " PublicSub "
     Public Overloads Function ExpandANode(ByVal newPath As String) As Boolean
         Dim NodeCSI As CShItem
-        Call openProcess()
+        Call ShowLoadingLabel()
 
         Try
             NodeCSI = CShItem.GetCShItem(newPath)
@@ -326,7 +326,7 @@ Public Class DirectoryTreeview
         Dim success As Boolean
         Try
             Dim theNode As TreeNode
-            Call openProcess()
+            Call ShowLoadingLabel()
             success = False
             theNode = Root
             Dim tempNode As TreeNode
@@ -381,7 +381,7 @@ finishUpdate:
         Dim CSI As CShItem
 
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             If Not IsNothing(Root) Then ClearTree()
 
             ' The enum value is passed through unchanged as a CSIDL.
@@ -403,10 +403,10 @@ finishUpdate:
         End Try
     End Sub
 
-    Private Sub BuildTree(ByVal L1 As ArrayList)
-        L1.Sort()
+    Private Sub BuildTree(ByVal folders As ArrayList)
+        folders.Sort()
 
-        For Each Child As CShItem In L1
+        For Each Child As CShItem In folders
             If m_showHiddenFolders Or Child.IsHidden = False Then
                 Root.Nodes.Add(MakeNode(Child))
             End If
@@ -449,22 +449,22 @@ finishUpdate:
             newT = New Thread(AddressOf After3)
             newT.SetApartmentState(System.Threading.ApartmentState.STA)
             newT.Start()
-            Call openProcess()
+            Call ShowLoadingLabel()
 
             ' On the first expand of a node still holding the placeholder, it is replaced by the
             ' sorted subfolders, with hidden ones included only when ShowHiddenFolders is set. Any
             ' later expand re-syncs the children through RefreshNode.
             If e.Node.Nodes.Count = 1 AndAlso e.Node.Nodes.Item(0).Text.Equals(" : ") Then
                 Dim Item As CShItem
-                Dim L1 As ArrayList
+                Dim folders As ArrayList
 
                 e.Node.Nodes.Clear()
                 Item = CType(e.Node.Tag, CShItem)
-                L1 = Item.GetDirectories(True)
+                folders = Item.GetDirectories(True)
 
-                If L1.Count > 0 Then
-                    L1.Sort()
-                    For Each Child As CShItem In L1
+                If folders.Count > 0 Then
+                    folders.Sort()
+                    For Each Child As CShItem In folders
                         If m_showHiddenFolders Or Child.IsHidden = False Then
                             e.Node.Nodes.Add(MakeNode(Child))
                         End If
@@ -490,8 +490,8 @@ finishUpdate:
     Public AnotherCSI As CShItem
     ''' <summary>
     ''' The node and item are stored in fields because the work runs later, on the UI thread,
-    ''' through bg_worker. A second selection before that runs overwrites them, and bg_worker then
-    ''' works on the newer node.
+    ''' through RefreshSelectedNode. A second selection before that runs overwrites them, and
+    ''' RefreshSelectedNode then works on the newer node.
     ''' </summary>
     Private Sub tv1_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tv1.AfterSelect
 
@@ -504,9 +504,9 @@ finishUpdate:
     End Sub
 
     Private Sub AfterSelect2()
-        ' Invoke runs bg_worker on the thread that owns this control and blocks this thread until
-        ' it returns, so every tree and list change stays on the UI thread.
-        InvokeUnlessClosed(AddressOf bg_worker)
+        ' Invoke runs RefreshSelectedNode on the thread that owns this control and blocks this
+        ' thread until it returns, so every tree and list change stays on the UI thread.
+        InvokeUnlessClosed(AddressOf RefreshSelectedNode)
     End Sub
 
     ''' <summary>
@@ -523,7 +523,7 @@ finishUpdate:
     Private Sub RefreshNode(ByVal thisRoot As TreeNode)
         Try
             Dim Item As CShItem
-            Call openProcess()
+            Call ShowLoadingLabel()
             ' A single child whose text is " : " is the placeholder that MakeNode adds for a
             ' folder not yet enumerated. Such a node is left alone here and is filled on its first
             ' expand instead.
@@ -606,12 +606,12 @@ nextNode:
     End Sub
 
     Public Sub VisibleChanged1()
-        InvokeUnlessClosed(AddressOf VisibleChanged2)
+        InvokeUnlessClosed(AddressOf ShowTree)
     End Sub
 
     Private Sub tv1_BeforeCollapse(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tv1.BeforeCollapse
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             If _
              Not tv1.ShowRootLines AndAlso e.Node Is Root Then
                 e.Cancel = True
@@ -649,7 +649,7 @@ nextNode:
         theNode = Root
 
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             ' A non-folder gets Nothing rather than a node.
             If Not CSI.IsFolder Then Return Nothing
 
@@ -737,7 +737,7 @@ nextLevel:
             RemoveHandler DragDropHandler.ShDragOver, AddressOf DragWrapper_ShDragOver
 
             Try
-                Call openProcess()
+                Call ShowLoadingLabel()
                 tv1.BeginUpdate()
                 dropNode.Expand()
                 dropNode.EnsureVisible()
@@ -921,33 +921,33 @@ nextLevel:
 
 #Region " DoEvents "
 
-    Private getpathname As String
-    Private processQueueThreadtst As Thread
+    Private selectedPath As String
+    Private processQueueThread As Thread
     ''' <summary>
     ''' Each call aborts the previous queue thread and starts a new one. On the first call there is
-    ''' no thread yet, and the resulting exception is absorbed by the empty Catch. AfterSelect3
+    ''' no thread yet, and the resulting exception is absorbed by the empty Catch. FillListView
     ''' keeps adding rows only while the thread referenced here is alive.
     ''' </summary>
     Public Sub AfterNodeSelect(ByVal pathName As String, ByVal CSI As CShItem) Handles Me.ExpTreeNodeSelected
 
-        getpathname = pathName
+        selectedPath = pathName
         AnotherCSI = CSI
         Try
-            If processQueueThreadtst.IsAlive = True Then
-                processQueueThreadtst.Abort()
+            If processQueueThread.IsAlive = True Then
+                processQueueThread.Abort()
             End If
         Catch ex As Exception
 
         End Try
-        processQueueThreadtst = New Thread(AddressOf AfterSelect1)
-        processQueueThreadtst.Start()
+        processQueueThread = New Thread(AddressOf AfterSelect1)
+        processQueueThread.Start()
     End Sub
 
     ''' <summary>
     ''' Shows the loading label and pumps messages so it paints at once. Callers hide it again in
     ''' their Finally blocks.
     ''' </summary>
-    Private Sub openProcess()
+    Private Sub ShowLoadingLabel()
         lblloading.Visible = True
         lblloading.BringToFront()
         lblloading.Update()
@@ -955,14 +955,14 @@ nextLevel:
     End Sub
 
     Public Sub AfterSelect1()
-        InvokeUnlessClosed(AddressOf AfterSelect3)
+        InvokeUnlessClosed(AddressOf FillListView)
     End Sub
 
 
 
     Private Sub m_ChildListView_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles m_ChildListView.MouseUp
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             Dim SelectedItem As ListViewItem = m_ChildListView.GetItemAt(e.X, e.Y)
             If IsNothing(SelectedItem) Then
                 Exit Sub
@@ -1002,7 +1002,7 @@ nextLevel:
 
     Public Sub setView(ByVal ListViewType As ViewType)
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             If IsNothing(m_ChildListView) Then
                 Exit Sub
             End If
@@ -1067,9 +1067,9 @@ nextLevel:
         Me.Invoke(New MethodInvoker(AddressOf AfterSelect))
     End Sub
 
-    Private Sub bg_worker()
+    Private Sub RefreshSelectedNode()
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
 
             ' While the root is selected and root lines are hidden, ShowRootLines is switched on
             ' around RefreshNode and back off, all inside BeginUpdate/EndUpdate.
@@ -1108,10 +1108,10 @@ nextLevel:
         End Try
     End Sub
 
-    Private Sub VisibleChanged2()
+    Private Sub ShowTree()
         'VisibleChanged
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             If tv1.Visible Then
                 SystemImageListManager.SetTreeViewImageList(tv1, False)
 
@@ -1134,10 +1134,10 @@ nextLevel:
         End Try
     End Sub
 
-    Private Sub AfterSelect3()
+    Private Sub FillListView()
         'After Select
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             If IsNothing(m_ChildListView) Then
                 Label1.Visible = True
                 Exit Sub
@@ -1145,7 +1145,7 @@ nextLevel:
                 Label1.Visible = False
             End If
             Dim directories As New ArrayList()
-            Dim directoriesandfiles As New ArrayList()
+            Dim files As New ArrayList()
             LastSelectedCSI = AnotherCSI
             lblloading.Text = "      Loading Directory..."
             lblloading.Update()
@@ -1156,24 +1156,24 @@ nextLevel:
             Else
                 directories = AnotherCSI.GetDirectories(True)
                 Application.DoEvents()
-                directoriesandfiles = AnotherCSI.GetFiles()
+                files = AnotherCSI.GetFiles()
 
             End If
 
             ' Folders come first and files second, each sorted on its own, so a folder never sorts
             ' in among the files.
-            totalItems = directories.Count + directoriesandfiles.Count
+            totalItems = directories.Count + files.Count
             If totalItems > 0 Then
                 directories.Sort()
-                directoriesandfiles.Sort()
+                files.Sort()
 
                 'combine file system item array sorted alphabetically
                 Dim combinedArray As New ArrayList(totalItems)
                 combinedArray.AddRange(directories)
-                combinedArray.AddRange(directoriesandfiles)
+                combinedArray.AddRange(files)
 
                 'add items in listview
-                If processQueueThreadtst.IsAlive = True Then
+                If processQueueThread.IsAlive = True Then
                     m_ChildListView.Items.Clear()
                     For Each item As CShItem In combinedArray
                         Dim newItem As New ListViewItem(item.DisplayName)
@@ -1194,7 +1194,7 @@ nextLevel:
                             .SubItems.Add(item.TypeName)
                             If item.IsDisk Then
                                 .SubItems.Add("")
-                            ElseIf DateTime.Compare(item.LastWriteTime, testTime) = 0 Then
+                            ElseIf DateTime.Compare(item.LastWriteTime, noWriteTime) = 0 Then
                                 .SubItems.Add("")
                             Else
                                 .SubItems.Add(item.LastWriteTime)
@@ -1210,9 +1210,9 @@ nextLevel:
                         ' Re-checked for every row because Application.DoEvents below lets other
                         ' code run between rows. When the thread is gone, the loop stops and keeps
                         ' the rows added so far.
-                        If processQueueThreadtst.IsAlive = True Then
+                        If processQueueThread.IsAlive = True Then
                             m_ChildListView.Items.Add(newItem)
-                            If lblloading.Visible = False Then openProcess()
+                            If lblloading.Visible = False Then ShowLoadingLabel()
                             lblloading.Text = "Adding..."
                             lblloading.Update()
                             Application.DoEvents()
@@ -1230,9 +1230,9 @@ nextLevel:
             If m_useLabel = True Then
                 If Not IsNothing(m_StatusLabel) Then
                     ' The text reads, for example, "C:\Data      '3' Directories       '12'
-                    ' Files". getpathname is set only by AfterNodeSelect.
-                    m_StatusLabel.Text = getpathname & "      '" & CStr(directories.Count) & _
-                    "' Directories       '" & CStr(directoriesandfiles.Count) & "' Files"
+                    ' Files". selectedPath is set only by AfterNodeSelect.
+                    m_StatusLabel.Text = selectedPath & "      '" & CStr(directories.Count) & _
+                    "' Directories       '" & CStr(files.Count) & "' Files"
                 Else
                     Exit Sub
                 End If
@@ -1249,7 +1249,7 @@ nextLevel:
     Private Sub AfterSelect()
         'After Select
         Try
-            Call openProcess()
+            Call ShowLoadingLabel()
             If IsNothing(m_ChildListView) Then
                 Label1.Visible = True
                 Exit Sub
@@ -1257,7 +1257,7 @@ nextLevel:
                 Label1.Visible = False
             End If
             Dim directories As New ArrayList()
-            Dim directoriesandfiles As New ArrayList()
+            Dim files As New ArrayList()
             LastSelectedCSI = AnotherCSI
             lblloading.Text = "      Loading Directory..."
             lblloading.Update()
@@ -1267,19 +1267,19 @@ nextLevel:
             Else
                 directories = AnotherCSI.GetDirectories(True)
                 Application.DoEvents()
-                directoriesandfiles = AnotherCSI.GetFiles()
+                files = AnotherCSI.GetFiles()
 
             End If
 
-            totalItems = directories.Count + directoriesandfiles.Count
+            totalItems = directories.Count + files.Count
             If totalItems > 0 Then
                 directories.Sort()
-                directoriesandfiles.Sort()
+                files.Sort()
 
                 'combine file system item array sorted alphabetically
                 Dim combinedArray As New ArrayList(totalItems)
                 combinedArray.AddRange(directories)
-                combinedArray.AddRange(directoriesandfiles)
+                combinedArray.AddRange(files)
 
                 'add items in listview
                 m_ChildListView.Items.Clear()
@@ -1299,7 +1299,7 @@ nextLevel:
                         .SubItems.Add(item.TypeName)
                         If item.IsDisk Then
                             .SubItems.Add("")
-                        ElseIf DateTime.Compare(item.LastWriteTime, testTime) = 0 Then
+                        ElseIf DateTime.Compare(item.LastWriteTime, noWriteTime) = 0 Then
                             .SubItems.Add("")
                         Else
                             .SubItems.Add(item.LastWriteTime)
@@ -1313,7 +1313,7 @@ nextLevel:
                     newItem.ImageIndex = SystemImageListManager.GetIconIndex(item, False, False)
 
                     m_ChildListView.Items.Add(newItem)
-                    If lblloading.Visible = False Then openProcess()
+                    If lblloading.Visible = False Then ShowLoadingLabel()
                     lblloading.Text = "Adding..."
                     lblloading.Update()
                     Application.DoEvents()
@@ -1327,8 +1327,8 @@ nextLevel:
             'Updating StatusLabel
             If m_useLabel = True Then
                 If Not IsNothing(m_StatusLabel) Then
-                    m_StatusLabel.Text = getpathname & "      '" & CStr(directories.Count) & _
-                    "' Directories       '" & CStr(directoriesandfiles.Count) & "' Files"
+                    m_StatusLabel.Text = selectedPath & "      '" & CStr(directories.Count) & _
+                    "' Directories       '" & CStr(files.Count) & "' Files"
                 Else
                     Exit Sub
                 End If
