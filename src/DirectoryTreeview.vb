@@ -365,11 +365,10 @@ nextLevel:
             success = True
 
 finishUpdate:
-            tv1.EndUpdate()
 
         Catch ex As Exception
-            tv1.EndUpdate()
         Finally
+            tv1.EndUpdate()
             lblloading.Visible = False
             lblloading.SendToBack()
         End Try
